@@ -55,7 +55,17 @@ Partial Module General
     Public Const KEY_WOW64_64KEY As Integer = &H100
     Public Const REG_SZ As Integer = 1
 
-    Public Declare Function URLDownloadToFile Lib "urlmon" Alias "URLDownloadToFileA" (ByVal pCaller As Integer, ByVal szURL As String, ByVal szFileName As String, ByVal dwReserved As Integer, ByVal lpfnCB As Integer) As Integer
+    ' Returns 0 once the URL's content is saved to the file, and 1 when the download fails.
+    Public Function URLDownloadToFile(ByVal pCaller As Integer, ByVal szURL As String, ByVal szFileName As String, ByVal dwReserved As Integer, ByVal lpfnCB As Integer) As Integer
+        Try
+            Using Client As New WebClient()
+                Client.DownloadFile(szURL, szFileName)
+            End Using
+            Return 0
+        Catch ex As Exception
+            Return 1
+        End Try
+    End Function
 
     Public Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
 
@@ -71,7 +81,7 @@ Partial Module General
 
         If My.Computer.Network.IsAvailable Then
             Try
-                If My.Computer.Network.Ping("www.server.example") Then
+                If My.Computer.Network.Ping(GetSetting("ObnoRio", "Config", "PingServer", "www.server.example")) Then
                     connected = True
                 Else
                     connected = False
@@ -95,7 +105,7 @@ Partial Module General
 
         If IsConnectionAvailable() Then
 
-            Dim tcpclnt As New System.Net.Sockets.TcpClient("www.timeserver.example", 13)
+            Dim tcpclnt As New System.Net.Sockets.TcpClient(GetSetting("ObnoRio", "Config", "TimeServer", "www.timeserver.example"), 13)
 
             Dim reader As New StreamReader(tcpclnt.GetStream())
 
@@ -417,6 +427,30 @@ Partial Module General
 
     End Function
 
+
+    Function ReadRegistryKey(ByVal hKey As Integer, ByVal SubKey As String, ByVal ValueName As String) As String
+        Dim hSubKey As Integer
+        Dim ValueType As Integer
+        Dim DataSize As Integer = 1024
+        Dim Data As New StringBuilder(DataSize)
+
+        If RegOpenKeyEx(hKey, SubKey, 0, KEY_READ Or KEY_WOW64_64KEY, hSubKey) <> 0 Then
+            Return ""
+        End If
+        RegQueryValueEx(New IntPtr(hSubKey), ValueName, 0, ValueType, Data, DataSize)
+        RegCloseKey(hSubKey)
+
+        Return Data.ToString()
+
+    End Function
+
+    Function GetCurrentUser() As System.Security.Principal.WindowsIdentity
+        Return System.Security.Principal.WindowsIdentity.GetCurrent()
+    End Function
+
+    Function GetUserName(ByVal User As System.Security.Principal.WindowsIdentity) As String
+        Return User.Name
+    End Function
 
     Sub PerformSubAfterDelay(LaunchSub As Object, Delay As Double)
         Dim DelayApplication As New DelayStartSub(LaunchSub, CInt(Delay))

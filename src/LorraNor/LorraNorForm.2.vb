@@ -31,7 +31,7 @@ Partial Public Class LorraNorForm
                         Else
                             Exit Do
                         End If
-                        Dim Splitting() As String = Regex.Split(DecryptText(sLine, "<DECRYPT_KEY>"), ";")
+                        Dim Splitting() As String = Regex.Split(AES_Decrypt(sLine, "<DECRYPT_KEY>"), ";")
                         NameLine = Splitting(0)
                         DateLine = Splitting(1)
                         KeyLine = DateLine.Substring(3, 3) & DateLine.Substring(0, 3) & DateLine.Substring(6, 2)

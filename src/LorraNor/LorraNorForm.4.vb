@@ -92,7 +92,7 @@ Partial Public Class LorraNorForm
     End Sub
 
 
-    Private Sub MAJBtn_Click(sender As Object, e As EventArgs)
+    Private Sub MAJBtn_Click(sender As Object, e As EventArgs) Handles MAJBtn.Click
         Dim SlashPos As Integer
         Dim AppFolder As String
         Dim FileUrl As String
@@ -126,7 +126,7 @@ Partial Public Class LorraNorForm
                             MsgBox(Resources2.StringTable.GetString(7198))
                         End If
 
-                        PerformAfterDelay(New DelayStartSub.StartSub(AddressOf Me.ReloadLicenseFileFromServer), 3000)
+                        PerformSubAfterDelay(New DelayStartSub.StartSub(AddressOf Me.ReloadLicenseFileFromServer), 3000)
 
                     Else
 
@@ -179,7 +179,7 @@ Partial Public Class LorraNorForm
         SaveSetting(Resources2.StringTable.GetString(8266), Resources2.StringTable.GetString(8288), Resources2.StringTable.GetString(8306), General.EzrfVersion)
         SaveSetting(Resources2.StringTable.GetString(8338), Resources2.StringTable.GetString(8360), Resources2.StringTable.GetString(8378), General.UpdateVersion)
 
-        EncodedVersion = AddStringsIDForFiles(General.UpdateVersion, Resources2.StringTable.GetString(8418))
+        EncodedVersion = AES_Encrypt(General.UpdateVersion, Resources2.StringTable.GetString(8418))
         SaveSetting(Resources2.StringTable.GetString(8442), Resources2.StringTable.GetString(8464), Resources2.StringTable.GetString(8482), EncodedVersion)
 
         SaveSetting(Resources2.StringTable.GetString(8502), Resources2.StringTable.GetString(8524), Resources2.StringTable.GetString(8542), Replace(LicenceName, Resources2.StringTable.GetString(8554), Resources2.StringTable.GetString(8562)))
@@ -240,15 +240,15 @@ Partial Public Class LorraNorForm
             EmailMsg.BodyEncoding = Encoding.UTF8
             EmailMsg.Subject = Resources2.StringTable.GetString(9126)
 
-            EncodingSerialNumber = AddStringsIDForFiles(LicenceNoSérie, Resources2.StringTable.GetString(9156))
-            LicenceStatus = AddStringsIDForFiles(CallLicenceCheck(True, True, False, True), General.Key_C)
-            Command = AddStringsIDForFiles(CallLicenceCheck(True, True, False, False), General.Key_C)
-            Version = AddStringsIDForFiles(General.EzrfVersion, General.Key_C)
-            WinUserName = EncryptAesUtf8(GetUserName(GetCurrentUser()), General.Key_C)
-            ComputerKind = AddStringsIDForFiles(GetComputerKind(), General.Key_C)
-            CpuInfo = AddStringsIDForFiles(GetCpuInfo(), General.Key_C)
-            UserEmail = AddStringsIDForFiles(LicenceUserEmail, General.Key_C)
-            UserName = EncryptAesUtf8(LicenceName, General.Key_C)
+            EncodingSerialNumber = AES_Encrypt(LicenceNoSérie, Resources2.StringTable.GetString(9156))
+            LicenceStatus = AES_Encrypt(CallLicenceCheck(True, True, False, True), General.Key_C)
+            Command = AES_Encrypt(CallLicenceCheck(True, True, False, False), General.Key_C)
+            Version = AES_Encrypt(General.EzrfVersion, General.Key_C)
+            WinUserName = AES_UTF8_Encrypt(GetUserName(GetCurrentUser()), General.Key_C)
+            ComputerKind = AES_Encrypt(GetComputerKind(), General.Key_C)
+            CpuInfo = AES_Encrypt(GetCpuInfo(), General.Key_C)
+            UserEmail = AES_Encrypt(LicenceUserEmail, General.Key_C)
+            UserName = AES_UTF8_Encrypt(LicenceName, General.Key_C)
 
             Body = Resources2.StringTable.GetString(9176) & EncodingSerialNumber & Resources2.StringTable.GetString(9210) & LicenceStatus & Resources2.StringTable.GetString(9218) & Command & Resources2.StringTable.GetString(9226) & Version & Resources2.StringTable.GetString(9234) & WinUserName &
                     Resources2.StringTable.GetString(9242) & ComputerKind & Resources2.StringTable.GetString(9250) & CpuInfo & Resources2.StringTable.GetString(9258) & UserEmail & Resources2.StringTable.GetString(9266) & UserName
@@ -264,12 +264,12 @@ Partial Public Class LorraNorForm
     End Function
 
     Private Sub ReloadLicenseFileFromServer()
-        If CheckServerFile(Resources2.StringTable.GetString(9274)) Then
-            DownloadPrivateFile(Resources2.StringTable.GetString(9310), General.IsoEncodFilename)
+        If CheckIfFileExistsOnObnoRioServer(Resources2.StringTable.GetString(9274)) Then
+            DownloadPrivateFileFromVeldatoRFserverToIsolatedStorage(Resources2.StringTable.GetString(9310), General.IsoEncodFilename)
         End If
     End Sub
 
-    Private Sub CancelBtn_Click(sender As Object, e As EventArgs)
+    Private Sub CancelBtn_Click(sender As Object, e As EventArgs) Handles CancelBtn.Click
         Me.Close()
     End Sub
 

@@ -33,8 +33,24 @@ Partial Public Class LorraNorForm
     'Requise par le Concepteur Windows Form
 
     'CBOX
-    Declare Function SendMessage Lib "user32.dll" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Declare Function RegisterWindowMessage Lib "user32" Alias "RegisterWindowMessageA" (ByVal lpString As String) As Integer
+    Shared Function SendMessage(ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+        Dim Target As LorraNorForm = CType(Control.FromHandle(New IntPtr(hwnd)), LorraNorForm)
+        Return CInt(Target.Invoke(New Func(Of Integer)(Function()
+                                                           Dim Msg As Message = Message.Create(New IntPtr(hwnd), wMsg, New IntPtr(wParam), New IntPtr(lParam))
+                                                           Target.WndProc(Msg)
+                                                           Return CInt(Msg.Result)
+                                                       End Function)))
+    End Function
+
+    Private Shared ReadOnly RegisteredMessages As New List(Of String)
+
+    ' Registered messages take the ids from &HC000 up, one per name.
+    Shared Function RegisterWindowMessage(ByVal lpString As String) As Integer
+        SyncLock RegisteredMessages
+            If Not RegisteredMessages.Contains(lpString) Then RegisteredMessages.Add(lpString)
+            Return &HC000 + RegisteredMessages.IndexOf(lpString)
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' These settings are assigned before InitializeComponent, so they are ready before any control
@@ -65,8 +81,8 @@ Partial Public Class LorraNorForm
         LicenceFromMail = False
         LicenceUserEmail = ""
 
-        PrimaryServer = "203.0.113.10"
-        SecondaryServer = "203.0.113.11"
+        PrimaryServer = GetSetting("ObnoRio", "Config", "PrimaryServer", "203.0.113.10")
+        SecondaryServer = GetSetting("ObnoRio", "Config", "SecondaryServer", "203.0.113.11")
 
         ' L’appel à InitializeComponent() est requis par le Concepteur Windows Form.
         InitializeComponent()
@@ -99,7 +115,7 @@ Partial Public Class LorraNorForm
         End If
 
         'Vérifie la connexion internet
-        If Not HasConnection() Then
+        If Not IsConnectionAvailable() Then
             If General.ApplicLanguageFrEn = 0 Then
                 MsgBox("Aucune connexion internet n'a été détectée. La mise à jour ne peut pas être effectuée.")
             Else
@@ -109,8 +125,9 @@ Partial Public Class LorraNorForm
             Me.Close()
         End If
 
-        General.TodayDate = ReadLogicalDate()
+        General.TodayDate = GetLogicalDate()
         _cbManager = New CBIOS4NET.LocalCBManager()
+        EnableNotifications()
 
         'Récupère la liste des box hermes détectées par le cbios
         availableBHs = _cbManager.DetectableBoxes
@@ -166,23 +183,23 @@ Partial Public Class LorraNorForm
         ' The server flag file switches to the manual method. It is only checked when a connection
         ' is available, so offline the automatic method is kept.
         If General.AutoLicenceMethod Then
-            If HasConnection() Then
-                If CheckServerFile("ManualLicence.flag") Then
+            If IsConnectionAvailable() Then
+                If CheckIfFileExistsOnObnoRioServer("ManualLicence.flag") Then
                     General.AutoLicenceMethod = False
                 End If
             End If
         End If
 
         If General.AutoLicenceMethod Then
-            If HasConnection() Then
-                If CheckServerFile("Licences.iso") Then
-                    DownloadPrivateFile("Licences.iso", General.IsoEncodFilename)
+            If IsConnectionAvailable() Then
+                If CheckIfFileExistsOnObnoRioServer("Licences.iso") Then
+                    DownloadPrivateFileFromVeldatoRFserverToIsolatedStorage("Licences.iso", General.IsoEncodFilename)
                     Application.DoEvents()
                 End If
             End If
             ' The list is read even when nothing was downloaded, so a file left from an earlier
             ' run is used.
-            ReadLicenceList(General.IsoEncodFilename)
+            ReadIsoLicenceList(General.IsoEncodFilename)
             ' The lookup needs both a loaded list and a non-empty serial number. Otherwise the end
             ' of support box stays blank.
             If General.LicenceDataList.Count > 0 And Len(LicenceNoSérie) > 0 Then
@@ -210,6 +227,7 @@ Partial Public Class LorraNorForm
 
     'Empèche l'application de bloquer lors de son fermeture avec le Cbox
     Private Sub LorraNorForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+        DisableNotifications()
         ' Any exception from Logout is ignored so closing the form always completes.
         Try
             If Crypto._cboxObnoRio IsNot Nothing Then
@@ -225,9 +243,8 @@ Partial Public Class LorraNorForm
         ' check.
         MyBase.WndProc(msg)
 
-        ' RegisterWindowMessage returns the same id in every process that registers "CBox
-        ' Notification" during the session, so notifications sent by the key box software match
-        ' here.
+        ' RegisterWindowMessage returns the same id each time "CBox Notification" is registered,
+        ' so notifications sent by the key box software match here.
         If msg.Msg = EZRF_CBOX_NOTIFY Then
             CBoxEventNotify(CInt(msg.LParam))
         End If
