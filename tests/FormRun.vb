@@ -28,6 +28,9 @@ Public Class FormRun
             If Not Result.Closed Then Result.Form.Invoke(New Action(AddressOf Result.Form.Close))
         End If
         UI.Join()
+        ' The program ends with its window; here the next run goes on in the same process, so
+        ' a form that Load closed before it enabled notifications stops receiving them.
+        RemoveHandler CBIOS4NET.LocalCBManager.CBIOSNotify, AddressOf Result.Form.LocalCBManager_CBIOSNotify
         Return Result
     End Function
 
@@ -46,10 +49,12 @@ Public Class FormRun
         Form = New LorraNor.LorraNorForm()
         Form.Show()
         If Not Form.IsDisposed Then
-            AddHandler Form.FormClosed, Sub() Application.ExitThread()
             WasShown = True
             Settled.Set()
-            Application.Run()
+            Do Until Form.IsDisposed
+                Application.DoEvents()
+                Thread.Sleep(10)
+            Loop
         End If
         Answer.Dispose()
         Settled.Set()

@@ -6,11 +6,10 @@ Public Module Setup
 
     Public Const UpdateServer As String = "http://127.0.0.1:8088/"
     Public Const UnreachableServer As String = "http://127.0.0.1:8089/"
-    Public Const UnreachableHost As String = "host.invalid"
 
     ''' <summary>
-    ''' Leaves only the settings that the installed product keeps, and points every server at
-    ''' this machine: the ping host is unreachable unless a test says otherwise.
+    ''' Leaves only the setting that the installed product keeps, and points every server at
+    ''' this machine; the ping host does not resolve, so there is no connection.
     ''' </summary>
     Public Sub ResetSettings()
         Try
@@ -18,10 +17,72 @@ Public Module Setup
         Catch ex As ArgumentException
         End Try
         SaveSetting("ObnoRio", "Config", "Version", "3.10.260601")
-        SaveSetting("ObnoRio", "Config", "PingServer", UnreachableHost)
+        SaveSetting("ObnoRio", "Config", "PingServer", "host.invalid")
         SaveSetting("ObnoRio", "Config", "TimeServer", "127.0.0.1")
         SaveSetting("ObnoRio", "Config", "SecondaryServer", UpdateServer)
         SaveSetting("ObnoRio", "Config", "PrimaryServer", UnreachableServer)
     End Sub
 
+    Public Sub Connect()
+        SaveSetting("ObnoRio", "Config", "PingServer", "127.0.0.1")
+    End Sub
+
+    ''' <summary>
+    ''' A file named as the program names it on drive C, in the run folder, for the time of Body.
+    ''' </summary>
+    Public Sub WithFile(ByVal Name As String, ByVal Body As Action)
+        IO.File.WriteAllText(Name, "")
+        Try
+            Body()
+        Finally
+            IO.File.Delete(Name)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Boxes plugged into the CBIOS4NET stand-in for the time of Body.
+    ''' </summary>
+    Public Sub WithBoxes(ByVal Types As CBIOS4NET.BoxTypeInfo(), ByVal Body As Action(Of CBIOS4NET.BoxHandle()))
+        Dim Boxes As CBIOS4NET.BoxHandle() = Types.Select(Function(t) CBIOS4NET.LocalCBManager.Plug(t)).ToArray()
+        Try
+            Body(Boxes)
+        Finally
+            For Each Box In Boxes
+                CBIOS4NET.LocalCBManager.Unplug(Box)
+            Next
+        End Try
+    End Sub
+
 End Module
+
+''' <summary>
+''' A daytime server on 127.0.0.1 port 13 that counts the connections it answers.
+''' </summary>
+Public Class DaytimeServer
+    Implements IDisposable
+
+    Public Connections As Integer
+    Private ReadOnly Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 13)
+
+    Public Sub New()
+        Listener.Start()
+        Listener.BeginAcceptTcpClient(AddressOf Answer, Nothing)
+    End Sub
+
+    Private Sub Answer(ByVal Pending As IAsyncResult)
+        Try
+            Using Client As Net.Sockets.TcpClient = Listener.EndAcceptTcpClient(Pending)
+                Interlocked.Increment(Connections)
+                Dim Line As Byte() = Text.Encoding.ASCII.GetBytes(Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbCrLf)
+                Client.GetStream().Write(Line, 0, Line.Length)
+            End Using
+            Listener.BeginAcceptTcpClient(AddressOf Answer, Nothing)
+        Catch ex As ObjectDisposedException
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Listener.Stop()
+    End Sub
+
+End Class

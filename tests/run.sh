@@ -15,7 +15,7 @@ cp "$runner/xunit.console.exe.config" 'run/C:\Program Files\ObnoRio\xunit.consol
 cp ../stubs/ObnoRio/bin/Debug/net48/ObnoRio.exe 'run/C:\Program Files\ObnoRio\ObnoRio.exe'
 python3 -m http.server 8088 --bind 127.0.0.1 --directory ../stubs/update-server >/dev/null 2>&1 &
 server=$!
-trap 'kill $server' EXIT
+trap 'kill $server 2>/dev/null || true' EXIT
 sleep 1
 cd run
 status=0
