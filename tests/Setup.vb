@@ -53,6 +53,16 @@ Public Module Setup
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The program's isolated storage: the store of its assembly in this domain.
+    ''' </summary>
+    Public Function ProgramStore() As IO.IsolatedStorage.IsolatedStorageFile
+        Return IO.IsolatedStorage.IsolatedStorageFile.GetStore(
+            IO.IsolatedStorage.IsolatedStorageScope.User Or IO.IsolatedStorage.IsolatedStorageScope.Domain Or IO.IsolatedStorage.IsolatedStorageScope.Assembly,
+            AppDomain.CurrentDomain.Evidence.OfType(Of Security.Policy.Url)().First(),
+            GetType(LorraNor.LorraNorForm).Assembly.Evidence.OfType(Of Security.Policy.Url)().First())
+    End Function
+
 End Module
 
 ''' <summary>
