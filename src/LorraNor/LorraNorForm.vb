@@ -33,6 +33,7 @@ Partial Public Class LorraNorForm
     'Requise par le Concepteur Windows Form
 
     'CBOX
+    ' Hands the message to the window's WndProc on the window's own thread and returns its result.
     Shared Function SendMessage(ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
         Dim Target As LorraNorForm = CType(Control.FromHandle(New IntPtr(hwnd)), LorraNorForm)
         Return CInt(Target.Invoke(New Func(Of Integer)(Function()
