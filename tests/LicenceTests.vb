@@ -101,38 +101,32 @@ Public Class LicenceTests
 
     <Fact>
     Public Sub BoxNotifications_ConnectDeconnectFollowsTheBoxCount()
-        Using Server As New DaytimeServer()
-            Connect()
-            WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.Hermes},
-                Sub(Boxes)
-                    Dim States As New List(Of Boolean)
-                    FormRun.Run(Sub(Run)
-                                    States.Add(Run.Form.ConnectDeconnect)
-                                    CBIOS4NET.LocalCBManager.Unplug(Boxes(0))
-                                    States.Add(Run.Form.ConnectDeconnect)
-                                    CBIOS4NET.LocalCBManager.Unplug(Boxes(1))
-                                    States.Add(Run.Form.ConnectDeconnect)
-                                    Boxes(0) = CBIOS4NET.LocalCBManager.Plug(CBIOS4NET.BoxTypeInfo.Hermes)
-                                    States.Add(Run.Form.ConnectDeconnect)
-                                End Sub)
+        WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.Hermes},
+            Sub(Boxes)
+                Dim States As New List(Of Boolean)
+                FormRun.Run(Sub(Run)
+                                States.Add(Run.Form.ConnectDeconnect)
+                                CBIOS4NET.LocalCBManager.Unplug(Boxes(0))
+                                States.Add(Run.Form.ConnectDeconnect)
+                                CBIOS4NET.LocalCBManager.Unplug(Boxes(1))
+                                States.Add(Run.Form.ConnectDeconnect)
+                                Boxes(0) = CBIOS4NET.LocalCBManager.Plug(CBIOS4NET.BoxTypeInfo.Hermes)
+                                States.Add(Run.Form.ConnectDeconnect)
+                            End Sub)
 
-                    Assert.Equal({True, False, True, False}, States)
-                End Sub)
-        End Using
+                Assert.Equal({True, False, True, False}, States)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub Closing_LogsOutOfTheBox()
-        Using Server As New DaytimeServer()
-            Connect()
-            WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes},
-                Sub(Boxes)
-                    FormRun.Run()
+        WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes},
+            Sub(Boxes)
+                FormRun.Run()
 
-                    Assert.Same(Boxes(0), LorraNor.Crypto._cboxObnoRio)
-                    Assert.Throws(Of InvalidOperationException)(Function() Boxes(0).ReadMemory(CBIOS4NET.RAM.General, 0, 1))
-                End Sub)
-        End Using
+                Assert.Same(Boxes(0), LorraNor.Crypto._cboxObnoRio)
+                Assert.Throws(Of InvalidOperationException)(Function() Boxes(0).ReadMemory(CBIOS4NET.RAM.General, 0, 1))
+            End Sub)
     End Sub
 
 End Class

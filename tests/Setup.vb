@@ -1,15 +1,17 @@
 ''' <summary>
 ''' The settings and servers of a test run: the run folder stands for drive C, the update
-''' server serves stubs/update-server on UpdateServer, and nothing answers on PrimaryServer.
+''' server serves stubs/update-server on UpdateServer, the daytime server answers on port 13
+''' and nothing answers on PrimaryServer.
 ''' </summary>
 Public Module Setup
 
     Public Const UpdateServer As String = "http://127.0.0.1:8088/"
     Public Const UnreachableServer As String = "http://127.0.0.1:8089/"
+    Public ReadOnly TimeServer As New DaytimeServer()
 
     ''' <summary>
     ''' Leaves only the setting that the installed product keeps, and points every server at
-    ''' this machine; the ping host does not resolve, so there is no connection.
+    ''' this machine, the ping host included, so there is a connection.
     ''' </summary>
     Public Sub ResetSettings()
         Try
@@ -17,14 +19,15 @@ Public Module Setup
         Catch ex As ArgumentException
         End Try
         SaveSetting("ObnoRio", "Config", "Version", "3.10.260601")
-        SaveSetting("ObnoRio", "Config", "PingServer", "host.invalid")
+        SaveSetting("ObnoRio", "Config", "PingServer", "127.0.0.1")
         SaveSetting("ObnoRio", "Config", "TimeServer", "127.0.0.1")
         SaveSetting("ObnoRio", "Config", "SecondaryServer", UpdateServer)
         SaveSetting("ObnoRio", "Config", "PrimaryServer", UnreachableServer)
     End Sub
 
-    Public Sub Connect()
-        SaveSetting("ObnoRio", "Config", "PingServer", "127.0.0.1")
+    ' The ping host does not resolve, so there is no connection.
+    Public Sub Disconnect()
+        SaveSetting("ObnoRio", "Config", "PingServer", "host.invalid")
     End Sub
 
     ''' <summary>

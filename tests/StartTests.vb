@@ -35,6 +35,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub Connection_UnreachablePingHostGivesItsMessageAndCloses()
+        Disconnect()
         Dim English As FormRun = FormRun.Run()
         SaveSetting("ObnoRio", "Config", "Langue", "0")
         Dim French As FormRun = FormRun.Run()
@@ -47,18 +48,16 @@ Public Class StartTests
 
     <Fact>
     Public Sub LogicalDate_AsksTheTimeServerOnlyWhenConnected()
-        Using Server As New DaytimeServer()
-            FormRun.Run()
-            Assert.Equal(0, Server.Connections)
-            Assert.Equal(LorraNor.General.GetLogicalDate(), LorraNor.General.TodayDate)
+        Dim Asked As Integer = TimeServer.Connections
+        Dim Run As FormRun = FormRun.Run()
+        Assert.Equal(Asked + 1, TimeServer.Connections)
+        Assert.DoesNotContain("No internet connection was detected. The update cannot be performed.", Run.Messages)
+        ' The date read is floored at the start date made from the stored version.
+        Assert.Equal("<PREFIX>260601", LorraNor.General.TodayDate)
 
-            Connect()
-            Dim Run As FormRun = FormRun.Run()
-            Assert.Equal(1, Server.Connections)
-            Assert.DoesNotContain("No internet connection was detected. The update cannot be performed.", Run.Messages)
-            ' The date read is floored at the start date made from the stored version.
-            Assert.Equal("<PREFIX>260601", LorraNor.General.TodayDate)
-        End Using
+        Disconnect()
+        Assert.Equal("<PREFIX>260601", LorraNor.General.GetLogicalDate())
+        Assert.Equal(Asked + 1, TimeServer.Connections)
     End Sub
 
     <Fact>
@@ -70,19 +69,16 @@ Public Class StartTests
 
     <Fact>
     Public Sub LatestVersion_NewerButNotCoveredBySupportLeavesUpdateDisabled()
-        Using Server As New DaytimeServer()
-            Connect()
-            ' With two boxes no licence source is read, so Load leaves the window open.
-            WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.Hermes},
-                Sub(Boxes)
-                    Dim Run As FormRun = FormRun.Run()
+        ' With two boxes no licence source is read, so Load leaves the window open.
+        WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.Hermes},
+            Sub(Boxes)
+                Dim Run As FormRun = FormRun.Run()
 
-                    Assert.True(Run.WasShown)
-                    Assert.Equal(LatestVersion, Run.Form.LastVersionTextBox.Text)
-                    Assert.Equal("", Run.Form.FinSoutienTechTextBox.Text)
-                    Assert.False(Run.Form.MAJBtn.Enabled)
-                End Sub)
-        End Using
+                Assert.True(Run.WasShown)
+                Assert.Equal(LatestVersion, Run.Form.LastVersionTextBox.Text)
+                Assert.Equal("", Run.Form.FinSoutienTechTextBox.Text)
+                Assert.False(Run.Form.MAJBtn.Enabled)
+            End Sub)
     End Sub
 
     <Fact>
@@ -98,19 +94,16 @@ Public Class StartTests
 
     <Fact>
     Public Sub Cancel_ClosesTheWindow()
-        Using Server As New DaytimeServer()
-            Connect()
-            WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.HV2},
-                Sub(Boxes)
-                    Dim Closed As Boolean
-                    FormRun.Run(Sub(Run)
-                                    Run.Form.Invoke(New Action(AddressOf Run.Form.CancelBtn.PerformClick))
-                                    Closed = Run.Closed
-                                End Sub)
+        WithBoxes({CBIOS4NET.BoxTypeInfo.Hermes, CBIOS4NET.BoxTypeInfo.HV2},
+            Sub(Boxes)
+                Dim Closed As Boolean
+                FormRun.Run(Sub(Run)
+                                Run.Form.Invoke(New Action(AddressOf Run.Form.CancelBtn.PerformClick))
+                                Closed = Run.Closed
+                            End Sub)
 
-                    Assert.True(Closed)
-                End Sub)
-        End Using
+                Assert.True(Closed)
+            End Sub)
     End Sub
 
 End Class

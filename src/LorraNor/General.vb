@@ -408,7 +408,7 @@ Partial Module General
             Catch ex As Exception
             End Try
 
-            result = String.Concat(New String() {OSName, " (", OSVersion, computerType, ComputerPowered})
+            result = String.Concat(New String() {OSName, " (", OSVersion, ")", computerType, ComputerPowered})
         End If
 
         Return result

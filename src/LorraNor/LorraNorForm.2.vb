@@ -118,12 +118,12 @@ Partial Public Class LorraNorForm
                 objReader.Close()
             End Using
 
-            If UpdateVersion > EzrfVersion And SoutienTechDate >= UpdateVersionDate Then
+            If New Version(CStr(UpdateVersion)) > New Version(CStr(EzrfVersion)) And SoutienTechDate >= UpdateVersionDate Then
                 Me.MAJBtn.Enabled = True
             End If
 
         Catch E As Exception
-            If Not File.Exists(FileName) Then
+            If File.Exists(FileName) Then
                 If ApplicLanguageFrEn = 0 Then
                     MsgBox("Erreur de lecture de la version mise à jour !", MsgBoxStyle.OkOnly)
                 Else

@@ -40,8 +40,11 @@ Partial Public Class LorraNorForm
                         TabReset.Count()
                     End If
                 Catch ex As Exception
-                    _cbManager.GetBox()
-                    _cbManager.GetBox()
+                    Try
+                        _cbManager.GetBox()
+                        _cbManager.GetBox()
+                    Catch
+                    End Try
                 End Try
             Else
                 Try
@@ -152,7 +155,7 @@ Partial Public Class LorraNorForm
             If File.Exists(LocalFileName) Then
                 VersionInfo = FileVersionInfo.GetVersionInfo(LocalFileName)
 
-                If General.StartUpdateVersion > VersionInfo.FileVersion Then
+                If New Version(CStr(General.StartUpdateVersion)) > New Version(VersionInfo.FileVersion) Then
                     Result = True
                 End If
             Else

@@ -122,8 +122,8 @@ Partial Public Class LorraNorForm
             Else
                 MsgBox("No internet connection was detected. The update cannot be performed.")
             End If
-            ' Close does not leave this handler, so the steps below still run after the message.
             Me.Close()
+            Exit Sub
         End If
 
         General.TodayDate = GetLogicalDate()

@@ -11,7 +11,7 @@ Module MyControls
 
         Public Sub New()
             MyBase.New()
-            Me.ContextMenu = Nothing ' Add this to disable the default context menu
+            Me.ContextMenu = New ContextMenu() ' An empty menu, added to disable the default context menu
 
         End Sub
 

@@ -237,6 +237,7 @@ Partial Friend Class MessageBoxForm
                     brush.SetSigmaBellShape(0.7F)
                 End If
                 e.Graphics.FillRectangle(brush, rectangle)
+                brush.Dispose()
             End If
         End Sub
     End Class
