@@ -80,7 +80,6 @@ Partial Friend NotInheritable Class HardwareInfoReader
             If HasKey(key) Then
                 entry = _table(key)
                 entry.SetValueText(value)
-                entry.SetComment(_value)
             Else
                 entry = New Section(key, value, EntryKind.enumVarType, Nothing)
                 _table.Add(key, entry)
@@ -122,7 +121,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
 #End Region
         Public Sub Add2(ByVal entry As CacheEntry)
             ' Rejects the entry before Add so the table is left unchanged.
-            If _entries.Contains(entry) Then Throw New ArgumentException("已经存在一个相同名字的Key")
+            If _entries.Contains(entry.Name) Then Throw New ArgumentException("已经存在一个相同名字的Key")
             _entries.Add(entry.Name, entry)
         End Sub
         Public Sub Remove2(ByVal name As String)

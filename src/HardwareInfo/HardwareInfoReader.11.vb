@@ -50,7 +50,7 @@ Namespace HardwareInfo
                 Dim fileWriter As StreamWriter
                 Me._fieldSeparator = ";"c
                 Me._closeChar = "="c
-                Me._newLine2 = (New String(" "c, 4))
+                Me._newLine2 = Environment.NewLine
                 Me._buffer = New StringBuilder()
                 Me._prefix = writer
                 ' The underlying stream is captured only for a StreamWriter. For any other
@@ -119,7 +119,7 @@ Namespace HardwareInfo
                     Me._format = WriterFormat.Text
                 End If
                 If (text IsNot Nothing) Then
-                    Me.WriteLine(Me._fieldSeparator & 40 & text)
+                    Me.WriteLine(Me._fieldSeparator & text)
                 Else
                     Me.WriteLine("")
                 End If
@@ -275,7 +275,7 @@ Namespace HardwareInfo
                         Me.Add(key, value)
                     Else
                         CType(Me._lookup, IDictionary).Item(key) = value
-                        CType(Me._lookup, IDictionary).Item(Me.IndexOfKey(key)) = New DictionaryEntry(key, value)
+                        CType(Me._order, IList).Item(Me.IndexOfKey(key)) = New DictionaryEntry(key, value)
                     End If
                 End Set
             End Property

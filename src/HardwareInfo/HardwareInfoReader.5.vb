@@ -38,6 +38,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
         End Sub
 
         Public Overrides Sub ImportParameters(ByVal parameters As RSAParameters)
+            _keySizeBytes = parameters.Modulus.Length
             _inverseQ = New BigNumber(parameters.Modulus)
             _publicExponent = New BigNumber(parameters.Exponent)
             _exponentP = If(Not (CObj(parameters.P) Is Nothing), New BigNumber(parameters.P), Nothing)
@@ -142,6 +143,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
             Dim rng As RNGCryptoServiceProvider
             rng = New RNGCryptoServiceProvider()
             rng.GetNonZeroBytes(padding)
+            rng.Dispose()
             For i As Integer = 0 To padLength - 1
                 If padding(i) = 0 Then
                     padding(i) = CByte(i And &HFF)

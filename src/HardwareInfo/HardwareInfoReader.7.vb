@@ -67,8 +67,10 @@ Partial Friend NotInheritable Class HardwareInfoReader
 				steps += 1
 			End While
 
-			' After the loop remainders(0) is the last nonzero remainder, which is the gcd.
-			' Anything but 1 means e has no inverse modulo m.
+			' When e divides m the loop runs once and e is the gcd: e = 1 is its own inverse.
+			If steps = 1 AndAlso Not IsNotEqualTo(dividend, 1UI) Then Return dividend
+			' After two or more steps remainders(0) is the last nonzero remainder, which is the
+			' gcd. Anything but 1 means e has no inverse modulo m.
 			If IsNotEqualTo(remainders(0), 1UI) Then
 				Throw New ArithmeticException(Messages.Resources2.eHJNYN113(18966))
 			End If

@@ -51,9 +51,9 @@ Namespace HardwareInfo
 
             Sub SaveSettings(ByVal e As String)
 
-                Dim writer As IO.StreamWriter = New IO.StreamWriter(e)
-                WriteSettings(writer)
-                writer.Close()
+                Using writer As IO.StreamWriter = New IO.StreamWriter(e)
+                    WriteSettings(writer)
+                End Using
 
                 Return
 
@@ -83,7 +83,8 @@ Namespace HardwareInfo
                             entry = New HardwareInfoReader.CacheEntry(e.Name, e.GetComment)
                             _entries.Add2(entry)
                         Case HardwareInfoReader.EntryKind.Value
-                            entry.AddValue3(e.Name, e.GetValueText, e.GetComment)
+                            ' A value before the first section has no entry to go to and is skipped.
+                            If entry IsNot Nothing Then entry.AddValue3(e.Name, e.GetValueText, e.GetComment)
                         Case HardwareInfoReader.EntryKind.Comment
                             ' Comments before the first section go to the loose lines, which are
                             ' written ahead of every section. After any section, comments stay
@@ -133,13 +134,13 @@ Namespace HardwareInfo
             Public ReadOnly Property ColumnNumber As Integer
                 Get
                     ' This stays 0 until a reader state is attached.
-                    If _readerState IsNot Nothing Then Return LineOf(_readerState)
+                    If _readerState IsNot Nothing Then Return ColumnOf(_readerState)
                     Return 0
                 End Get
             End Property
             Public ReadOnly Property LineNumber As Integer
                 Get
-                    If _readerState IsNot Nothing Then Return ColumnOf(_readerState)
+                    If _readerState IsNot Nothing Then Return LineOf(_readerState)
                     Return 0
                 End Get
             End Property

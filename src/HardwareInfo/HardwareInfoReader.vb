@@ -205,7 +205,8 @@ Partial Friend NotInheritable Class HardwareInfoReader
         Catch
             _cachedAdapterAddress = ""
         End Try
-        ' No usable value was found here, and the cache field is left unassigned.
+        ' No usable value was found here, and the empty result is cached.
+        _cachedAdapterAddress = ""
         Return ""
     End Function
 

@@ -93,6 +93,7 @@ Partial Friend NotInheritable Class CollectionAdapters
         End Sub
 
         Public Overrides Sub ImportParameters(parameters As System.Security.Cryptography.RSAParameters)
+            _keySizeBytes = parameters.Modulus.Length
             _modulus = New BigNumber(parameters.Modulus)
             _exponent = New BigNumber(parameters.Exponent)
             _primeP = If(parameters.P IsNot Nothing, New BigNumber(parameters.P), Nothing)
@@ -202,6 +203,7 @@ Partial Friend NotInheritable Class CollectionAdapters
             Dim padding As Byte() = New Byte(padLength - 1) {}
             Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
             rng.GetNonZeroBytes(padding)
+            rng.Dispose()
 
             Dim index As Integer = 0
 

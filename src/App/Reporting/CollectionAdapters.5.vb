@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class CollectionAdapters
                 ' again from the next character.
                 Case 9, 13, 32
                     SkipWhitespace()
-                    ParseEntry()
+                    returnValue = ParseEntry()
                 ' A bare line feed (10) is a blank line: the state stays Empty and the call
                 ' returns True.
                 Case 10
@@ -316,6 +316,7 @@ Partial Friend NotInheritable Class CollectionAdapters
                         Continue Do
                     End If
                     DirectCast(_keyBuffer, StringBuilder).Append(sb.ToString())
+                    Continue Do
                 End If
                 If _ignoreWhitespace AndAlso IsCommentChar(c) Then
                     Exit Do

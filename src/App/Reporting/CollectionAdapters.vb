@@ -61,6 +61,8 @@ Namespace App.Reporting
                     Catch
                     End Try
                 Next
+                instances.Dispose()
+                wmiClass.Dispose()
                 If serial = String.Empty Then
                     serial = ""
                 End If
@@ -123,6 +125,8 @@ Namespace App.Reporting
                     Catch
                     End Try
                 Next
+                instances.Dispose()
+                wmiClass.Dispose()
                 If serial = String.Empty Then
                     serial = ""
                 End If
@@ -217,7 +221,8 @@ Namespace App.Reporting
                 _scratchText03 = ""
             End Try
             ' Reached only when no processor or board qualifies, because every found result
-            ' returns from inside the loops.
+            ' returns from inside the loops. The empty result is cached as well.
+            _scratchText03 = ""
             Return ""
         End Function
 
