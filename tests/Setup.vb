@@ -72,7 +72,6 @@ End Module
 ''' A daytime server on 127.0.0.1 port 13 that counts the connections it answers.
 ''' </summary>
 Public Class DaytimeServer
-    Implements IDisposable
 
     Public Connections As Integer
     Private ReadOnly Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 13)
@@ -83,19 +82,12 @@ Public Class DaytimeServer
     End Sub
 
     Private Sub Answer(ByVal Pending As IAsyncResult)
-        Try
-            Using Client As Net.Sockets.TcpClient = Listener.EndAcceptTcpClient(Pending)
-                Interlocked.Increment(Connections)
-                Dim Line As Byte() = Text.Encoding.ASCII.GetBytes(Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbCrLf)
-                Client.GetStream().Write(Line, 0, Line.Length)
-            End Using
-            Listener.BeginAcceptTcpClient(AddressOf Answer, Nothing)
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Listener.Stop()
+        Using Client As Net.Sockets.TcpClient = Listener.EndAcceptTcpClient(Pending)
+            Interlocked.Increment(Connections)
+            Dim Line As Byte() = Text.Encoding.ASCII.GetBytes(Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbCrLf)
+            Client.GetStream().Write(Line, 0, Line.Length)
+        End Using
+        Listener.BeginAcceptTcpClient(AddressOf Answer, Nothing)
     End Sub
 
 End Class
