@@ -173,5 +173,9 @@ Partial Class LorraNorForm
     Friend WithEvents MAJBtn As System.Windows.Forms.Button
     Friend WithEvents UtilisateurTextBox As MyControls.ViewOnlyTextBox
     Friend WithEvents NoLicenceTextBox As MyControls.ViewOnlyTextBox
+    Friend WithEvents FinSoutienTechTextBox As MyControls.ViewOnlyTextBox
+    Friend WithEvents ObnoRioVersionTextBox As MyControls.ViewOnlyTextBox
+    Friend WithEvents LastVersionTextBox As MyControls.ViewOnlyTextBox
+    Friend WithEvents CancelBtn As System.Windows.Forms.Button
 End Class
 End Namespace
