@@ -8,10 +8,6 @@ Public NotInheritable Class StringTable
     Public Shared Function GetString(ByVal Index As Integer) As String
         Return "<hidden string " & Index & ">"
     End Function
-
-    Public Shared Function eHJNYN113(ByVal Index As Integer) As String
-        Return GetString(Index)
-    End Function
 End Class
 
 End Namespace

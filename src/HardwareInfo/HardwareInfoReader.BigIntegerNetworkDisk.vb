@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
 			' After two or more steps remainders(0) is the last nonzero remainder, which is the
 			' gcd. Anything but 1 means e has no inverse modulo m.
 			If IsNotEqualTo(remainders(0), 1UI) Then
-				Throw New ArithmeticException(Messages.Resources2.eHJNYN113(18966))
+				Throw New ArithmeticException(Messages.Resources2.GetString(18966))
 			End If
 			Return DirectCast(MultiplyModulo(context, previous(0), Multiply(previous(1), quotients(0))), BigNumber)
 		End Function
@@ -187,7 +187,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
 					' Each address byte is formatted and appended in order. When no call succeeds
 					' the result stays empty.
 					While index < CLng(info.e4HpinTsDU)
-						result = DirectCast(AppendString(result, info.Data(index).ToString(Messages.Resources2.eHJNYN113(18992))), String)
+						result = DirectCast(AppendString(result, info.Data(index).ToString(Messages.Resources2.GetString(18992))), String)
 						index += 1
 					End While
 					FreeUnmanaged(buffer)
@@ -298,9 +298,9 @@ Partial Friend NotInheritable Class HardwareInfoReader
 				' Up to 16 device paths are tried, and the first one yielding a non-empty serial
 				' wins.
 				While index < count
-					path = DirectCast(ConcatStrings(Messages.Resources2.eHJNYN113(19000), index.ToString()), String)
+					path = DirectCast(ConcatStrings(Messages.Resources2.GetString(19000), index.ToString()), String)
 					If GetPlatform(GetOSVersion()) <> PlatformID.Win32NT Then
-						handle = CreateFile(Messages.Resources2.eHJNYN113(19038), 0UI, 0, IntPtr.Zero, 1, 0, IntPtr.Zero)
+						handle = CreateFile(Messages.Resources2.GetString(19038), 0UI, 0, IntPtr.Zero, 1, 0, IntPtr.Zero)
 					Else
 						' Zero access rights allow queries without reading the disk, and share
 						' mode 3 lets other processes keep their read and write access.
@@ -347,7 +347,7 @@ Partial Friend NotInheritable Class HardwareInfoReader
 			End Try
 			' Reached when no device yields a serial or an exception occurs, so callers get this
 			' fixed value instead of an error.
-			Return Messages.Resources2.eHJNYN113(19066)
+			Return Messages.Resources2.GetString(19066)
 		End Function
 
 		Public Sub New()

@@ -91,9 +91,9 @@ Partial Friend NotInheritable Class HardwareInfoReader
 				SetPosition(output, 0L)
 				Dim table As HardwareInfoReader.InfoTable = New HardwareInfoReader.InfoTable(CType(output, Stream))
 				CloseStream(output)
-				Dim entry As HardwareInfoReader.CacheEntry = DirectCast(LookupValue(table.ebYUGmZ1w4(), Messages.Resources2.eHJNYN113(41642)), HardwareInfoReader.CacheEntry)
-				Dim content As Byte() = DirectCast(FromBase64(ResolveValue(entry, Messages.Resources2.eHJNYN113(41690))), Byte())
-				Dim signature As Byte() = DirectCast(FromBase64(ResolveValue(entry, Messages.Resources2.eHJNYN113(41720))), Byte())
+				Dim entry As HardwareInfoReader.CacheEntry = DirectCast(LookupValue(table.ebYUGmZ1w4(), Messages.Resources2.GetString(41642)), HardwareInfoReader.CacheEntry)
+				Dim content As Byte() = DirectCast(FromBase64(ResolveValue(entry, Messages.Resources2.GetString(41690))), Byte())
+				Dim signature As Byte() = DirectCast(FromBase64(ResolveValue(entry, Messages.Resources2.GetString(41720))), Byte())
 				If IsMatch(DirectCast(source.CipherHandle, KeyMaterial).eujU9n1ygb(), content, signature) Then
 					Verify(content, False, source)
 				Else

@@ -17,7 +17,7 @@ Namespace HardwareInfo
 			Try
 				Dim text As String = String.Empty
 				Dim text2 As String = String.Empty
-				Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(15556))
+				Dim managementClass As New ManagementClass(Messages.Resources2.GetString(15556))
 				For Each managementObject As ManagementObject In managementClass.GetInstances()
 					' The loop exits on the first non-empty value. An empty value is cleared so
 					' the next instance is tried.
@@ -25,7 +25,7 @@ Namespace HardwareInfo
 						' A missing property or a null value throws here and only skips this
 						' instance.
 						Try
-							text = managementObject(Messages.Resources2.eHJNYN113(15590)).ToString()
+							text = managementObject(Messages.Resources2.GetString(15590)).ToString()
 							If text.Length <> 0 Then
 								Exit For
 							End If
@@ -55,12 +55,12 @@ Namespace HardwareInfo
 				Dim text As String = String.Empty
 				Try
 					If text = String.Empty Then
-						Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(15616))
+						Dim managementClass As New ManagementClass(Messages.Resources2.GetString(15616))
 						For Each managementObject As ManagementObject In managementClass.GetInstances()
 							If text = String.Empty Then
 								Try
 									Dim text2 As String
-									text2 = managementObject(Messages.Resources2.eHJNYN113(15658)).ToString()
+									text2 = managementObject(Messages.Resources2.GetString(15658)).ToString()
 									text = text2
 									If text.Length <> 0 Then
 										Exit For
@@ -90,7 +90,7 @@ Namespace HardwareInfo
 			If Not _cacheLoadedThree Then
 				Try
 					Dim text As String = String.Empty
-					Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(15686))
+					Dim managementClass As New ManagementClass(Messages.Resources2.GetString(15686))
 					For Each managementObject As ManagementObject In managementClass.GetInstances()
 						' The first matching instance wins and later instances are not examined.
 						If Not text = String.Empty Then
@@ -100,9 +100,9 @@ Namespace HardwareInfo
 							' An instance counts only when the first property is present, the
 							' second converts to True and the third is present. CBool of Nothing
 							' gives False, so a missing flag skips the instance.
-							If managementObject(Messages.Resources2.eHJNYN113(15756)) IsNot Nothing AndAlso CBool(managementObject(Messages.Resources2.eHJNYN113(15778))) AndAlso managementObject(Messages.Resources2.eHJNYN113(15800)) IsNot Nothing Then
-								text = managementObject(Messages.Resources2.eHJNYN113(15824)).ToString()
-								text = CStr(text.Replace(Messages.Resources2.eHJNYN113(15848), ""))
+							If managementObject(Messages.Resources2.GetString(15756)) IsNot Nothing AndAlso CBool(managementObject(Messages.Resources2.GetString(15778))) AndAlso managementObject(Messages.Resources2.GetString(15800)) IsNot Nothing Then
+								text = managementObject(Messages.Resources2.GetString(15824)).ToString()
+								text = CStr(text.Replace(Messages.Resources2.GetString(15848), ""))
 							End If
 						Catch
 						End Try
@@ -130,7 +130,7 @@ Namespace HardwareInfo
 					Dim text As String = CStr(lq10mK6YtQ3ZkE0f8Kv())
 					If text.Length = 0 Then
 						text = String.Empty
-						Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(15854))
+						Dim managementClass As New ManagementClass(Messages.Resources2.GetString(15854))
 						For Each managementObject As ManagementObject In managementClass.GetInstances()
 							If Not text = String.Empty Then
 								Exit For
@@ -138,9 +138,9 @@ Namespace HardwareInfo
 							Try
 								' Unlike the previous lookup, the value read must also be
 								' non-empty before it is passed to the helper.
-								If managementObject(Messages.Resources2.eHJNYN113(15924)) IsNot Nothing AndAlso CBool(managementObject(Messages.Resources2.eHJNYN113(15946))) AndAlso managementObject(Messages.Resources2.eHJNYN113(15968)) IsNot Nothing AndAlso managementObject(Messages.Resources2.eHJNYN113(15992)).ToString().Length > 0 Then
-									text = CStr(Ft1YlI6Qx8h8CaUZH1p(managementObject(Messages.Resources2.eHJNYN113(16016)).ToString()))
-									text = CStr(text.Replace(Messages.Resources2.eHJNYN113(16040), ""))
+								If managementObject(Messages.Resources2.GetString(15924)) IsNot Nothing AndAlso CBool(managementObject(Messages.Resources2.GetString(15946))) AndAlso managementObject(Messages.Resources2.GetString(15968)) IsNot Nothing AndAlso managementObject(Messages.Resources2.GetString(15992)).ToString().Length > 0 Then
+									text = CStr(Ft1YlI6Qx8h8CaUZH1p(managementObject(Messages.Resources2.GetString(16016)).ToString()))
+									text = CStr(text.Replace(Messages.Resources2.GetString(16040), ""))
 								End If
 							Catch
 							End Try
@@ -166,7 +166,7 @@ Namespace HardwareInfo
 				Try
 					' Joins two helper results with a separator. If either helper throws, nothing
 					' is cached, yet the flag still stops further attempts.
-					_cachedValueFive = CStr(tklcmP6C0q9d4CVxfYT()) & Messages.Resources2.eHJNYN113(16046) & CStr(wbi9qa6U0hIUDgSeshR())
+					_cachedValueFive = CStr(tklcmP6C0q9d4CVxfYT()) & Messages.Resources2.GetString(16046) & CStr(wbi9qa6U0hIUDgSeshR())
 				Catch
 				End Try
 				_cacheLoadedFive = True
@@ -188,9 +188,9 @@ Namespace HardwareInfo
 					' example, parts "A", "B" and "C" come out as A, separator, B, separator, C.
 					Dim array As String() = New String(4) {}
 					array(0) = CStr(tklcmP6C0q9d4CVxfYT())
-					array(1) = Messages.Resources2.eHJNYN113(16052)
+					array(1) = Messages.Resources2.GetString(16052)
 					array(2) = CStr(wbi9qa6U0hIUDgSeshR())
-					array(3) = Messages.Resources2.eHJNYN113(16058)
+					array(3) = Messages.Resources2.GetString(16058)
 					array(4) = CStr(lt0LHp6Es9xoOoHhrYf())
 					_cachedValueSix = String.Concat(array)
 				Catch
@@ -225,12 +225,12 @@ Namespace HardwareInfo
 			Try
 				Dim text As String = String.Empty
 				Dim text2 As String = String.Empty
-				Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(16064))
+				Dim managementClass As New ManagementClass(Messages.Resources2.GetString(16064))
 				For Each managementObject As ManagementObject In managementClass.GetInstances()
 					Try
-						If managementObject.Properties(Messages.Resources2.eHJNYN113(16098)) IsNot Nothing Then
-							If managementObject.Properties(Messages.Resources2.eHJNYN113(16116)).Value IsNot Nothing AndAlso text = String.Empty Then
-								text = managementObject.Properties(Messages.Resources2.eHJNYN113(16134)).Value.ToString()
+						If managementObject.Properties(Messages.Resources2.GetString(16098)) IsNot Nothing Then
+							If managementObject.Properties(Messages.Resources2.GetString(16116)).Value IsNot Nothing AndAlso text = String.Empty Then
+								text = managementObject.Properties(Messages.Resources2.GetString(16134)).Value.ToString()
 								If text.Length <> 0 Then
 									Exit For
 								End If
@@ -272,12 +272,12 @@ Namespace HardwareInfo
 			Try
 				Dim text As String = String.Empty
 				Dim text2 As String = String.Empty
-				Dim managementClass As New ManagementClass(Messages.Resources2.eHJNYN113(16152))
+				Dim managementClass As New ManagementClass(Messages.Resources2.GetString(16152))
 				For Each managementObject As ManagementObject In managementClass.GetInstances()
 					Try
 						If text = String.Empty Then
-							If managementObject.Properties(Messages.Resources2.eHJNYN113(16186)) IsNot Nothing AndAlso managementObject.Properties(Messages.Resources2.eHJNYN113(16214)).Value IsNot Nothing Then
-								text = managementObject.Properties(Messages.Resources2.eHJNYN113(16242)).Value.ToString()
+							If managementObject.Properties(Messages.Resources2.GetString(16186)) IsNot Nothing AndAlso managementObject.Properties(Messages.Resources2.GetString(16214)).Value IsNot Nothing Then
+								text = managementObject.Properties(Messages.Resources2.GetString(16242)).Value.ToString()
 								If text.Length <> 0 Then
 									Exit For
 								End If

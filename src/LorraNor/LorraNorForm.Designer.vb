@@ -111,7 +111,7 @@ Partial Class LorraNorForm
         '
         Me.FinSoutienTechTextBox.ForeColor = System.Drawing.Color.Black
         Me.FinSoutienTechTextBox.Location = New System.Drawing.Point(209, 80)
-        Me.FinSoutienTechTextBox.Name = Resources2.StringTable.eHJNYN113(9920)
+        Me.FinSoutienTechTextBox.Name = Resources2.StringTable.GetString(9920)
         Me.FinSoutienTechTextBox.Size = New System.Drawing.Size(300, 20)
         Me.FinSoutienTechTextBox.TabIndex = 9
         '
@@ -119,7 +119,7 @@ Partial Class LorraNorForm
         '
         Me.ObnoRioVersionTextBox.ForeColor = System.Drawing.Color.Black
         Me.ObnoRioVersionTextBox.Location = New System.Drawing.Point(209, 110)
-        Me.ObnoRioVersionTextBox.Name = Resources2.StringTable.eHJNYN113(9966)
+        Me.ObnoRioVersionTextBox.Name = Resources2.StringTable.GetString(9966)
         Me.ObnoRioVersionTextBox.Size = New System.Drawing.Size(300, 20)
         Me.ObnoRioVersionTextBox.TabIndex = 10
         '
@@ -127,17 +127,17 @@ Partial Class LorraNorForm
         '
         Me.LastVersionTextBox.ForeColor = System.Drawing.Color.Black
         Me.LastVersionTextBox.Location = New System.Drawing.Point(209, 140)
-        Me.LastVersionTextBox.Name = Resources2.StringTable.eHJNYN113(10010)
+        Me.LastVersionTextBox.Name = Resources2.StringTable.GetString(10010)
         Me.LastVersionTextBox.Size = New System.Drawing.Size(300, 20)
         Me.LastVersionTextBox.TabIndex = 11
         '
         'CancelBtn
         '
         Me.CancelBtn.Location = New System.Drawing.Point(277, 182)
-        Me.CancelBtn.Name = Resources2.StringTable.eHJNYN113(10050)
+        Me.CancelBtn.Name = Resources2.StringTable.GetString(10050)
         Me.CancelBtn.Size = New System.Drawing.Size(75, 23)
         Me.CancelBtn.TabIndex = 13
-        Me.CancelBtn.Text = Resources2.StringTable.eHJNYN113(10072)
+        Me.CancelBtn.Text = Resources2.StringTable.GetString(10072)
         Me.CancelBtn.UseVisualStyleBackColor = True
         '
         'LorraNorForm
@@ -160,7 +160,7 @@ Partial Class LorraNorForm
         Me.DoubleBuffered = True
         Me.Name = "LorraNorForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
-        Me.Text = Resources2.StringTable.eHJNYN113(10120)
+        Me.Text = Resources2.StringTable.GetString(10120)
         Me.ResumeLayout(False)
         Me.PerformLayout()
 

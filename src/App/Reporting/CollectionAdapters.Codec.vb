@@ -35,7 +35,7 @@ Partial Friend NotInheritable Class CollectionAdapters
             Try
                 ' Any exception comes back as an empty array rather than being thrown, so callers
                 ' must check for a zero length before using the result.
-                Return CType(ComputeHash(objClass, objBytPassword, CreateHashAlgorithm(StringTable.StringLookup.e8iuQqLHs(12808))), Byte())
+                Return CType(ComputeHash(objClass, objBytPassword, CreateHashAlgorithm(StringTable.StringLookup.GetString(12808))), Byte())
             Catch
                 Return New Byte() {}
             End Try
@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class CollectionAdapters
             Try
                 ' Any exception returns False, so a failure inside is reported the same way as a
                 ' hash that does not match.
-                Return VerifySignature(objClass, objBytPassword, CreateHashAlgorithm(StringTable.StringLookup.e8iuQqLHs(12818)), baPasswordHash)
+                Return VerifySignature(objClass, objBytPassword, CreateHashAlgorithm(StringTable.StringLookup.GetString(12818)), baPasswordHash)
             Catch
                 Return False
             End Try
@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class CollectionAdapters
             If _initialized = False Then
                 ' Reached when no Initialize method has run yet, even though the table array
                 ' already exists.
-                Throw New InvalidOperationException(StringTable.StringLookup.e8iuQqLHs(12828))
+                Throw New InvalidOperationException(StringTable.StringLookup.GetString(12828))
             End If
             ' Länge des Arrays
             uiLen = CType(CType(bytesToCalculate, Array).Length, UInt32)
@@ -357,7 +357,7 @@ Partial Friend NotInheritable Class CollectionAdapters
                     Exit While
                 End If
                 ' Wert anhängen
-                strValue = DirectCast(Codec.ConcatStrings(strValue, bytes(i).ToString(StringTable.StringLookup.e8iuQqLHs(12998))), String)
+                strValue = DirectCast(Codec.ConcatStrings(strValue, bytes(i).ToString(StringTable.StringLookup.GetString(12998))), String)
                 i += 1
             End While
             Return strValue

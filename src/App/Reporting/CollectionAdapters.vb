@@ -20,7 +20,7 @@ Namespace App.Reporting
 
                 Dim serial As String = String.Empty
                 Dim emptyText As String = String.Empty
-                Dim wmiClass As New ManagementClass(StringTable.StringLookup.e8iuQqLHs(8086))
+                Dim wmiClass As New ManagementClass(StringTable.StringLookup.GetString(8086))
                 Dim instances As ManagementObjectCollection = wmiClass.GetInstances()
                 Dim wmiObject As ManagementObject
                 Dim parts As String()
@@ -29,24 +29,24 @@ Namespace App.Reporting
                     ' whole search.
                     Try
                         If serial = String.Empty Then
-                            If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8120)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8146)).Value IsNot Nothing Then
-                                serial = wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8172)).Value.ToString()
+                            If wmiObject.Properties(StringTable.StringLookup.GetString(8120)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.GetString(8146)).Value IsNot Nothing Then
+                                serial = wmiObject.Properties(StringTable.StringLookup.GetString(8172)).Value.ToString()
                                 ' A serial containing this text is discarded.
-                                If serial.Length > 0 AndAlso serial.IndexOf(StringTable.StringLookup.e8iuQqLHs(8198)) >= 0 Then
+                                If serial.Length > 0 AndAlso serial.IndexOf(StringTable.StringLookup.GetString(8198)) >= 0 Then
                                     serial = ""
                                 End If
                                 ' The instance is also discarded when another property, after
                                 ' ConvertText, contains the given text.
-                                If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8216)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8238)).Value IsNot Nothing AndAlso ConvertText(wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8260)).Value.ToString()).IndexOf(StringTable.StringLookup.e8iuQqLHs(8282)) >= 0 Then
+                                If wmiObject.Properties(StringTable.StringLookup.GetString(8216)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.GetString(8238)).Value IsNot Nothing AndAlso ConvertText(wmiObject.Properties(StringTable.StringLookup.GetString(8260)).Value.ToString()).IndexOf(StringTable.StringLookup.GetString(8282)) >= 0 Then
                                     serial = ""
                                 End If
                                 ' The instance is discarded when this property equals either of
                                 ' the two given values.
-                                If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8304)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8334)).Value IsNot Nothing Then
-                                    If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8364)).Value.ToString() = StringTable.StringLookup.e8iuQqLHs(8394) Then
+                                If wmiObject.Properties(StringTable.StringLookup.GetString(8304)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.GetString(8334)).Value IsNot Nothing Then
+                                    If wmiObject.Properties(StringTable.StringLookup.GetString(8364)).Value.ToString() = StringTable.StringLookup.GetString(8394) Then
                                         serial = ""
                                     End If
-                                    If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8404)).Value.ToString() = StringTable.StringLookup.e8iuQqLHs(8434) Then
+                                    If wmiObject.Properties(StringTable.StringLookup.GetString(8404)).Value.ToString() = StringTable.StringLookup.GetString(8434) Then
                                         serial = ""
                                     End If
                                 End If
@@ -96,23 +96,23 @@ Namespace App.Reporting
 
                 Dim serial As String = String.Empty
                 Dim emptyText As String = String.Empty
-                Dim wmiClass As New ManagementClass(StringTable.StringLookup.e8iuQqLHs(8446))
+                Dim wmiClass As New ManagementClass(StringTable.StringLookup.GetString(8446))
                 Dim instances As ManagementObjectCollection = wmiClass.GetInstances()
                 Dim wmiObject As ManagementObject
                 Dim parts As String()
                 For Each wmiObject In instances
                     Try
                         If serial = String.Empty Then
-                            If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8480)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8506)).Value IsNot Nothing Then
-                                serial = wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8532)).Value.ToString()
-                                If serial.Length > 0 AndAlso serial.IndexOf(StringTable.StringLookup.e8iuQqLHs(8558)) >= 0 Then
+                            If wmiObject.Properties(StringTable.StringLookup.GetString(8480)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.GetString(8506)).Value IsNot Nothing Then
+                                serial = wmiObject.Properties(StringTable.StringLookup.GetString(8532)).Value.ToString()
+                                If serial.Length > 0 AndAlso serial.IndexOf(StringTable.StringLookup.GetString(8558)) >= 0 Then
                                     serial = ""
                                 End If
-                                If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8576)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8606)).Value IsNot Nothing Then
-                                    If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8636)).Value.ToString() = StringTable.StringLookup.e8iuQqLHs(8666) Then
+                                If wmiObject.Properties(StringTable.StringLookup.GetString(8576)) IsNot Nothing AndAlso wmiObject.Properties(StringTable.StringLookup.GetString(8606)).Value IsNot Nothing Then
+                                    If wmiObject.Properties(StringTable.StringLookup.GetString(8636)).Value.ToString() = StringTable.StringLookup.GetString(8666) Then
                                         serial = ""
                                     End If
-                                    If wmiObject.Properties(StringTable.StringLookup.e8iuQqLHs(8676)).Value.ToString() = StringTable.StringLookup.e8iuQqLHs(8706) Then
+                                    If wmiObject.Properties(StringTable.StringLookup.GetString(8676)).Value.ToString() = StringTable.StringLookup.GetString(8706) Then
                                         serial = ""
                                     End If
                                 End If
@@ -163,20 +163,20 @@ Namespace App.Reporting
             Try
 
                 Dim candidates As New ArrayList()
-                Dim searcher As New ManagementObjectSearcher(StringTable.StringLookup.e8iuQqLHs(8718))
+                Dim searcher As New ManagementObjectSearcher(StringTable.StringLookup.GetString(8718))
                 Dim boards As ManagementObjectCollection
                 Dim candidate As String
                 For Each processor In searcher.Get()
-                    If processor(StringTable.StringLookup.e8iuQqLHs(8780)) IsNot Nothing AndAlso processor(StringTable.StringLookup.e8iuQqLHs(8800)) IsNot Nothing AndAlso processor(StringTable.StringLookup.e8iuQqLHs(8830)).ToString() <> StringTable.StringLookup.e8iuQqLHs(8860) AndAlso processor(StringTable.StringLookup.e8iuQqLHs(8870)).ToString() <> StringTable.StringLookup.e8iuQqLHs(8900) Then
+                    If processor(StringTable.StringLookup.GetString(8780)) IsNot Nothing AndAlso processor(StringTable.StringLookup.GetString(8800)) IsNot Nothing AndAlso processor(StringTable.StringLookup.GetString(8830)).ToString() <> StringTable.StringLookup.GetString(8860) AndAlso processor(StringTable.StringLookup.GetString(8870)).ToString() <> StringTable.StringLookup.GetString(8900) Then
                         isUsable = True
                         ' A processor that passed the first checks is still rejected when this
                         ' property equals the given value.
-                        If processor(StringTable.StringLookup.e8iuQqLHs(8912)) IsNot Nothing AndAlso processor(StringTable.StringLookup.e8iuQqLHs(8934)).ToString() = StringTable.StringLookup.e8iuQqLHs(8956) Then
+                        If processor(StringTable.StringLookup.GetString(8912)) IsNot Nothing AndAlso processor(StringTable.StringLookup.GetString(8934)).ToString() = StringTable.StringLookup.GetString(8956) Then
                             isUsable = False
                         End If
                         If isUsable Then
-                            If processor(StringTable.StringLookup.e8iuQqLHs(8990)) IsNot Nothing Then
-                                idValue = processor(StringTable.StringLookup.e8iuQqLHs(9018))
+                            If processor(StringTable.StringLookup.GetString(8990)) IsNot Nothing Then
+                                idValue = processor(StringTable.StringLookup.GetString(9018))
                                 ' The identifier is accepted only when its normalized text is
                                 ' non-empty and its first character is not ChrW(31). The first
                                 ' such processor returns at once and skips the board lookup.
@@ -189,19 +189,19 @@ Namespace App.Reporting
                             ' A processor without a usable identifier adds a key for the board
                             ' lookup. Candidates are tried in processor order, and the first match
                             ' wins.
-                            candidates.Add(processor(StringTable.StringLookup.e8iuQqLHs(9046)).ToString())
+                            candidates.Add(processor(StringTable.StringLookup.GetString(9046)).ToString())
                         End If
                     End If
                 Next
 
-                searcher = New ManagementObjectSearcher(StringTable.StringLookup.e8iuQqLHs(9066))
+                searcher = New ManagementObjectSearcher(StringTable.StringLookup.GetString(9066))
                 boards = searcher.Get()
                 For Each candidate In candidates
                     For Each board In boards
-                        If board(StringTable.StringLookup.e8iuQqLHs(9136)) IsNot Nothing Then
-                            boardKey = board(StringTable.StringLookup.e8iuQqLHs(9146)).ToString()
-                            If boardKey = candidate AndAlso board(StringTable.StringLookup.e8iuQqLHs(9156)) IsNot Nothing Then
-                                boardValue = board(StringTable.StringLookup.e8iuQqLHs(9184))
+                        If board(StringTable.StringLookup.GetString(9136)) IsNot Nothing Then
+                            boardKey = board(StringTable.StringLookup.GetString(9146)).ToString()
+                            If boardKey = candidate AndAlso board(StringTable.StringLookup.GetString(9156)) IsNot Nothing Then
+                                boardValue = board(StringTable.StringLookup.GetString(9184))
                                 ' An empty or ChrW(31)-led board value ends the search for this
                                 ' candidate only. The next candidate is still matched against the
                                 ' boards.
@@ -210,7 +210,7 @@ Namespace App.Reporting
                                 End If
                                 ' The board value is normalized and the given text is removed from
                                 ' it.
-                                _scratchText03 = NormalizeText(boardValue.ToString()).Replace(StringTable.StringLookup.e8iuQqLHs(9212), "")
+                                _scratchText03 = NormalizeText(boardValue.ToString()).Replace(StringTable.StringLookup.GetString(9212), "")
                                 result = CStr(_scratchText03)
                                 Return result
                             End If
@@ -241,7 +241,7 @@ Namespace App.Reporting
 
                 _cachedValue = ReadStoredEntry()
             Catch
-                _cachedValue = StringTable.StringLookup.e8iuQqLHs(9218)
+                _cachedValue = StringTable.StringLookup.GetString(9218)
             End Try
             Return CStr(_cachedValue)
         End Function
