@@ -109,27 +109,18 @@ Partial Module General
 
             Dim reader As New StreamReader(tcpclnt.GetStream())
 
-            Do
-
-                Try
-                    Dim testvar As New Date
-                    testvar = Date.ParseExact(reader.ReadToEnd.Substring(7, 17), "yyyy-MM-dd'T'HH-mm-ss", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal).Date
-                    netdate = testvar.ToString("yyyy-M-d")
+            Try
+                netdate = Date.ParseExact(reader.ReadToEnd.Substring(7, 17), "yyyy-MM-dd'T'HH-mm-ss", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal).Date.ToString("yyyy-M-d")
 
 
-                Catch ex As Exception
-                    netdate = Date.Now.ToString("yyyy-M-d")
-                Finally
-                    If Not reader Is Nothing Then
-                        reader.Dispose()
-                    End If
+            Catch ex As Exception
+                netdate = Date.Now.ToString("yyyy-M-d")
+            Finally
+                If Not reader Is Nothing Then
+                    reader.Dispose()
+                End If
 
-                End Try
-
-
-                Exit Do
-
-            Loop
+            End Try
 
         Else
             netdate = Date.Now.ToString("yyyy-M-d")
@@ -418,12 +409,12 @@ Partial Module General
     Function GetCPUInfo() As String
 
         Dim Result As String
-        Dim CompVer As Object
+        Dim CompVer As String
 
         CompVer = ReadRegistryKey(HKEY_LOCAL_MACHINE, "HARDWARE\DESCRIPTION\System\CentralProcessor\0\", "ProcessorNameString")
         Result = " ; " & My.Computer.Registry.LocalMachine.OpenSubKey("<CPU_REGISTRY_KEY>").GetValue("<CPU_REGISTRY_VALUE>") & "<CPU_INFO_SUFFIX>"
 
-        Return DirectCast(CompVer, String) + Result
+        Return CompVer + Result
 
     End Function
 

@@ -343,9 +343,7 @@ Public Class LicenceData
         ' The field order must match the encrypted-line constructor: 23 fields, with Email at
         ' index 2. The lists in fields 15 to 17 are encrypted before joining, so any "||" between
         ' their items stays hidden from the outer split.
-        Dim mailjb As String = General.AES_UTF8_Encrypt(String.Concat(user, "||", licence, "||", mail, "||", UserPrivilège, "||", lic, "||", liceng, "||", MultiScène, "||", VeldatoShow, "||", nbfreq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", rejHid, "||", EzrfVersion, "||", Language, "||", comByUsr, "||", comByName, "||", comByInfo, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105), General.Key_EZ)
-
-        Return mailjb
+        Return General.AES_UTF8_Encrypt(String.Concat(user, "||", licence, "||", mail, "||", UserPrivilège, "||", lic, "||", liceng, "||", MultiScène, "||", VeldatoShow, "||", nbfreq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", rejHid, "||", EzrfVersion, "||", Language, "||", comByUsr, "||", comByName, "||", comByInfo, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105), General.Key_EZ)
     End Function
 End Class
 End Namespace

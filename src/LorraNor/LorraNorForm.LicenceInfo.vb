@@ -38,7 +38,7 @@ Partial Public Class LorraNorForm
                     ' Example: a match at 500 gives e = 502.
                     Dim e As Integer = Email.IndexOf(Resources2.StringTable.GetString(4430), p) + 2
                     If (e = 1) Then
-                        Dim k As Integer = Email.IndexOf(CType(Resources2.StringTable.GetString(4438), String), CType(p, Integer))
+                        Dim k As Integer = Email.IndexOf(Resources2.StringTable.GetString(4438), p)
                         If (k <> -1) Then
                             ' The Base64 slice ends 37 characters before the second end marker.
                             e = k - 37
@@ -50,7 +50,7 @@ Partial Public Class LorraNorForm
 
 
                     ' Text that is not valid Base64 throws here, and the Catch handles it.
-                    Dim decoded() As Byte = CType(Convert.FromBase64String(Email.Substring(p, e - p)), Byte())
+                    Dim decoded() As Byte = Convert.FromBase64String(Email.Substring(p, e - p))
                     Dim s As String = System.Text.Encoding.UTF8.GetString(decoded)
 
                     If (s.Contains(Resources2.StringTable.GetString(4454))) Then
@@ -110,7 +110,7 @@ Partial Public Class LorraNorForm
                     End If
                     Dim e As Integer = Email.IndexOf(Resources2.StringTable.GetString(4880), p) + 2
                     If (e = 1) Then
-                        Dim k As Integer = Email.IndexOf(CType(Resources2.StringTable.GetString(4888), String), CType(p, Integer))
+                        Dim k As Integer = Email.IndexOf(Resources2.StringTable.GetString(4888), p)
                         If (k <> -1) Then
                             e = k - 37
                         Else
@@ -121,7 +121,7 @@ Partial Public Class LorraNorForm
 
                     ' This branch works the same as the first one, except that the name is 3
                     ' characters after its marker.
-                    Dim decoded() As Byte = CType(Convert.FromBase64String(Email.Substring(p, e - p)), Byte())
+                    Dim decoded() As Byte = Convert.FromBase64String(Email.Substring(p, e - p))
                     Dim s As String = System.Text.Encoding.UTF8.GetString(decoded)
 
                     If (s.Contains(Resources2.StringTable.GetString(4904))) Then
@@ -304,13 +304,13 @@ Partial Public Class LorraNorForm
             Dim name As String
             Dim no As String
 
-            name = CStr(ReadEncryptedString(RAM.General, UserRSAPos, UserOffset))
+            name = ReadEncryptedString(RAM.General, UserRSAPos, UserOffset)
             ' Only Nothing counts as missing. An empty string is shown as it is.
             If (Not IsNothing(name)) Then
                 UtilisateurTextBox.Text = name
                 LicenceName = name
 
-                no = CStr(ReadEncryptedString(RAM.General, LicenceRSAPos, LicenceOffset))
+                no = ReadEncryptedString(RAM.General, LicenceRSAPos, LicenceOffset)
                 If (Not IsNothing(no)) Then
                     If (General.ApplicLanguageFrEn = 0) Then
                         NoLicenceTextBox.Text = no & Resources2.StringTable.GetString(6332)
@@ -359,9 +359,9 @@ Partial Public Class LorraNorForm
     Public Sub LocalCBManager_CBIOSNotify(e As CBIOS4NET.CBIOSNotifyEventArgs)
         Dim msg As Integer
 
-        If (CType(e, CBIOS4NET.CBIOSNotifyEventArgs).CBIOSNotifyType = CBIOS4NET.CBIOSBoxNotificationType.BoiteTrouvee) Then
+        If (e.CBIOSNotifyType = CBIOS4NET.CBIOSBoxNotificationType.BoiteTrouvee) Then
             msg = 1
-        ElseIf (CType(e, CBIOS4NET.CBIOSNotifyEventArgs).CBIOSNotifyType = CBIOS4NET.CBIOSBoxNotificationType.UPdURoot) Then
+        ElseIf (e.CBIOSNotifyType = CBIOS4NET.CBIOSBoxNotificationType.UPdURoot) Then
             msg = 2
         End If
         SendMessage(CInt(Me.Handle), EZRF_CBOX_NOTIFY, 0, msg)
