@@ -104,35 +104,35 @@ Public Class LicenceData
             ' An empty field adds no entries, so a saved list holding only "" loads as an empty
             ' list.
             If SpltLn(10).Length > 0 Then
-                Dim space As String() = Regex.Split(SpltLn(10), "\|\|")
-                For i As Integer = 0 To space.Length - 1
-                    RejectHID.Add(space(i))
+                Dim rejectHidItems As String() = Regex.Split(SpltLn(10), "\|\|")
+                For i As Integer = 0 To rejectHidItems.Length - 1
+                    RejectHID.Add(rejectHidItems(i))
                 Next
             End If
             If SpltLn(11).Length > 0 Then
-                Dim userName As String() = Regex.Split(SpltLn(11), "\|\|")
-                For j As Integer = 0 To userName.Length - 1
-                    DateModifHID.Add(userName(j))
+                Dim dateModifItems As String() = Regex.Split(SpltLn(11), "\|\|")
+                For j As Integer = 0 To dateModifItems.Length - 1
+                    DateModifHID.Add(dateModifItems(j))
                 Next
             End If
             EzrfVersion = SpltLn(12)
             Language = SpltLn(13)
             If SpltLn(14).Length > 0 Then
-                Dim space1 As String() = Regex.Split(SpltLn(14), "\|\|")
-                For i As Integer = 0 To space1.Length - 1
-                    CompUserName.Add(space1(i))
+                Dim compUserNameItems As String() = Regex.Split(SpltLn(14), "\|\|")
+                For i As Integer = 0 To compUserNameItems.Length - 1
+                    CompUserName.Add(compUserNameItems(i))
                 Next
             End If
             If SpltLn(15).Length > 0 Then
-                Dim userName1 As String() = Regex.Split(SpltLn(15), "\|\|")
-                For j As Integer = 0 To userName1.Length - 1
-                    ComputerName.Add(userName1(j))
+                Dim computerNameItems As String() = Regex.Split(SpltLn(15), "\|\|")
+                For j As Integer = 0 To computerNameItems.Length - 1
+                    ComputerName.Add(computerNameItems(j))
                 Next
             End If
             If SpltLn(16).Length > 0 Then
-                Dim ComputerInfoInfo As String() = Regex.Split(SpltLn(16), "\|\|")
-                For k As Integer = 0 To ComputerInfoInfo.Length - 1
-                    ComputerInfo.Add(ComputerInfoInfo(k))
+                Dim computerInfoItems As String() = Regex.Split(SpltLn(16), "\|\|")
+                For k As Integer = 0 To computerInfoItems.Length - 1
+                    ComputerInfo.Add(computerInfoItems(k))
                 Next
             End If
             Param101 = SpltLn(17)
@@ -190,46 +190,46 @@ Public Class LicenceData
         ' members keep their defaults.
         Try
             If SpltLn(11).Length > 0 Then
-                Dim space As String() = Regex.Split(SpltLn(11), "\|\|")
-                For i As Integer = 0 To space.Length - 1
-                    RejectHID.Add(space(i))
+                Dim rejectHidItems As String() = Regex.Split(SpltLn(11), "\|\|")
+                For i As Integer = 0 To rejectHidItems.Length - 1
+                    RejectHID.Add(rejectHidItems(i))
                 Next
             End If
 
-            ' Field 12 holds DateModifHID encrypted with Key_L, matching the rejHid value written
+            ' Field 12 holds DateModifHID encrypted with Key_L, matching the dateModif value written
             ' at this position.
             Dim dateModif As String = General.AES_Decrypt(SpltLn(12), General.Key_L)
             If dateModif.Length > 0 Then
-                Dim userName As String() = Regex.Split(dateModif, "\|\|")
-                For j As Integer = 0 To userName.Length - 1
-                    DateModifHID.Add(userName(j))
+                Dim dateModifItems As String() = Regex.Split(dateModif, "\|\|")
+                For j As Integer = 0 To dateModifItems.Length - 1
+                    DateModifHID.Add(dateModifItems(j))
                 Next
             End If
 
             EzrfVersion = SpltLn(13)
             Language = SpltLn(14)
 
-            Dim space1 As String = General.AES_Decrypt(SpltLn(15), General.Key_RF)
-            If space1.Length > 0 Then
-                Dim space2 As String() = Regex.Split(space1, "\|\|")
-                For i As Integer = 0 To space2.Length - 1
-                    CompUserName.Add(space2(i))
+            Dim compUserNameText As String = General.AES_Decrypt(SpltLn(15), General.Key_RF)
+            If compUserNameText.Length > 0 Then
+                Dim compUserNameItems As String() = Regex.Split(compUserNameText, "\|\|")
+                For i As Integer = 0 To compUserNameItems.Length - 1
+                    CompUserName.Add(compUserNameItems(i))
                 Next
             End If
 
-            Dim userName1 As String = General.AES_Decrypt(SpltLn(16), General.Key_RF)
-            If userName1.Length > 0 Then
-                Dim userName2 As String() = Regex.Split(userName1, "\|\|")
-                For j As Integer = 0 To userName2.Length - 1
-                    ComputerName.Add(userName2(j))
+            Dim computerNameText As String = General.AES_Decrypt(SpltLn(16), General.Key_RF)
+            If computerNameText.Length > 0 Then
+                Dim computerNameItems As String() = Regex.Split(computerNameText, "\|\|")
+                For j As Integer = 0 To computerNameItems.Length - 1
+                    ComputerName.Add(computerNameItems(j))
                 Next
             End If
 
-            Dim ComputerInfoInfo As String = General.AES_Decrypt(SpltLn(17), General.Key_RF)
-            If ComputerInfoInfo.Length > 0 Then
-                Dim ComputerInfoInfo2 As String() = Regex.Split(ComputerInfoInfo, "\|\|")
-                For k As Integer = 0 To ComputerInfoInfo2.Length - 1
-                    ComputerInfo.Add(ComputerInfoInfo2(k))
+            Dim computerInfoText As String = General.AES_Decrypt(SpltLn(17), General.Key_RF)
+            If computerInfoText.Length > 0 Then
+                Dim computerInfoItems As String() = Regex.Split(computerInfoText, "\|\|")
+                For k As Integer = 0 To computerInfoItems.Length - 1
+                    ComputerInfo.Add(computerInfoItems(k))
                 Next
             End If
             Param101 = SpltLn(18)
@@ -283,7 +283,7 @@ Public Class LicenceData
         Next
         Return s
     End Function
-    Private Function GetDateModifHIDfString() As String
+    Private Function GetDateModifHIDString() As String
         Dim s As String = ""
         For Each part As String In DateModifHID
             If s.Length <> 0 Then s &= "||"
@@ -320,7 +320,7 @@ Public Class LicenceData
     Public Function GetConcatenateLicenceData() As String
         ' The field order here must match the plain-line constructor: 22 fields with no Email. A
         ' numeric member is written with its default string form, for example 0 becomes "0".
-        Return String.Concat(Utilisateur, "||", NoLicence, "||", UserPrivilège, "||", DateExpiration, "||", DateExpEng, "||", MultiScène, "||", VeldatoShow, "||", NbFréq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", GetDateModifHIDfString, "||", EzrfVersion, "||", Language, "||", GetCompUserNameString, "||", GetComputerNameString, "||", GetComputerInfoString, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105)
+        Return String.Concat(Utilisateur, "||", NoLicence, "||", UserPrivilège, "||", DateExpiration, "||", DateExpEng, "||", MultiScène, "||", VeldatoShow, "||", NbFréq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", GetDateModifHIDString, "||", EzrfVersion, "||", Language, "||", GetCompUserNameString, "||", GetComputerNameString, "||", GetComputerInfoString, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105)
     End Function
 
     Public Function GetEncodateLicenceData() As String
@@ -335,7 +335,7 @@ Public Class LicenceData
         ' even when the count is 0.
         Dim nbfreq As String = General.AES_Encrypt(NbFréq.ToString, General.Key_JP)
         Dim mail As String = General.AES_Encrypt(Email, General.Key_JP)
-        Dim rejHid As String = General.AES_Encrypt(GetDateModifHIDfString, General.Key_L)
+        Dim dateModif As String = General.AES_Encrypt(GetDateModifHIDString, General.Key_L)
         Dim comByUsr As String = General.AES_Encrypt(GetCompUserNameString, General.Key_RF)
         Dim comByName As String = General.AES_Encrypt(GetComputerNameString, General.Key_RF)
         Dim comByInfo As String = General.AES_Encrypt(GetComputerInfoString, General.Key_RF)
@@ -343,7 +343,7 @@ Public Class LicenceData
         ' The field order must match the encrypted-line constructor: 23 fields, with Email at
         ' index 2. The lists in fields 15 to 17 are encrypted before joining, so any "||" between
         ' their items stays hidden from the outer split.
-        Return General.AES_UTF8_Encrypt(String.Concat(user, "||", licence, "||", mail, "||", UserPrivilège, "||", lic, "||", liceng, "||", MultiScène, "||", VeldatoShow, "||", nbfreq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", rejHid, "||", EzrfVersion, "||", Language, "||", comByUsr, "||", comByName, "||", comByInfo, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105), General.Key_EZ)
+        Return General.AES_UTF8_Encrypt(String.Concat(user, "||", licence, "||", mail, "||", UserPrivilège, "||", lic, "||", liceng, "||", MultiScène, "||", VeldatoShow, "||", nbfreq, "||", HardwareID, "||", ShortID, "||", GetRejectHIDString, "||", dateModif, "||", EzrfVersion, "||", Language, "||", comByUsr, "||", comByName, "||", comByInfo, "||", Param101, "||", Param102, "||", Param103, "||", Param104, "||", Param105), General.Key_EZ)
     End Function
 End Class
 End Namespace
