@@ -99,7 +99,7 @@ Partial Module General
 
     Function GetLogicalDate() As String
 
-        Dim netdate, StartDate, EndDate, OutputFormat, TimeOut As String
+        Dim netdate, StartDate As String
 
         netdate = ""
 

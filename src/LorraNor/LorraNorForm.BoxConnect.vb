@@ -1,5 +1,3 @@
-Imports MyControls
-
 Namespace LorraNor
 Partial Public Class LorraNorForm
     Inherits System.Windows.Forms.Form

@@ -1,7 +1,6 @@
 Imports System.Management
 Imports System.Runtime.InteropServices
 Imports CBIOS4NET
-Imports MyControls
 
 Namespace LorraNor
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
